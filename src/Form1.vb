@@ -516,6 +516,17 @@ Public Class Form1
         e.Effect = DragDropEffects.Move
     End Sub
 
+    Private Sub DataGridView1_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        ' マウスの下の行番号と、ドラッグ開始を判定する矩形を記録する
+        rowIndexFromMouseDown = DataGridView1.HitTest(e.X, e.Y).RowIndex
+        If rowIndexFromMouseDown <> -1 Then
+            Dim dragSize As Size = SystemInformation.DragSize
+            dragBoxFromMouseDown = New Rectangle(New Point(e.X - (dragSize.Width \ 2), e.Y - (dragSize.Height \ 2)), dragSize)
+        Else
+            dragBoxFromMouseDown = Rectangle.Empty
+        End If
+    End Sub
+
     Private Sub DataGridView1_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles DataGridView1.MouseMove
         If (e.Button And Windows.Forms.MouseButtons.Left) = Windows.Forms.MouseButtons.Left Then
             '--- この局所変数は、MouseDown時の座標から、マウスが移動した場合を判定 ---
