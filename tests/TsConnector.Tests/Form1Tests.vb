@@ -122,7 +122,7 @@ Public Class Form1Tests
         Dim text = ""
         WithDialogs(AddressOf f.バージョン情報ToolStripMenuItem.PerformClick,
                     Sub(d)
-                        text = CStr(d.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(d))
+                        text = MessageText(d)
                         ClickButton(d, "OK")
                     End Sub)
         Assert.Contains("Ver 2.1.3.3", text)
@@ -188,5 +188,132 @@ Public Class Form1Tests
         Assert.True(ascending.Compare(g.Rows(1), g.Rows(2)) < 0)
         Assert.Equal(0, ascending.Compare(g.Rows(2), g.Rows(2)))
         Assert.True(New CustomComparer(SortOrder.Descending).Compare(g.Rows(0), g.Rows(1)) > 0)
+    End Sub
+
+    <Fact>
+    Sub JoinWritesThePacketsOfEveryRowBesideTheFirstFile()
+        Dim a = Ts("a.ts", 3, 1), b = Ts("b.ts", 2, 2)
+        Dim f = Open(a, b)
+
+        f.Button5.PerformClick()
+
+        Assert.Equal(File.ReadAllBytes(a).Concat(File.ReadAllBytes(b)), File.ReadAllBytes(Path.Combine(dir, "a.000.ts")))
+        For row = 0 To 1
+            Assert.Equal("PCR,PTS,DTS 接続完了 100%", f.DataGridView1(2, row).Value)
+            Assert.Matches("^\d\d:\d\d:\d\d$", CStr(f.DataGridView1(3, row).Value))
+            Assert.Matches("^\d\d:\d\d:\d\d$", CStr(f.DataGridView1(4, row).Value))
+        Next
+    End Sub
+
+    <Fact>
+    Sub JoinWritesIntoTheOutputFolderWhenOneIsSet()
+        Dim f = Open(Ts("a.ts"), Ts("b.ts"))
+        Module1.dstPath = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+
+        f.Button5.PerformClick()
+
+        Assert.True(File.Exists(Path.Combine(dir, "out", "a.000.ts")))
+        Assert.False(File.Exists(Path.Combine(dir, "a.000.ts")))
+    End Sub
+
+    <Fact>
+    Sub JoinerErrorIsWrittenInRedIntoItsRow()
+        Dim f = Open(Ts("a.ts"), Save("bad.ts", Text.Encoding.ASCII.GetBytes("no packets here")))
+
+        f.Button5.PerformClick()
+
+        Assert.Equal("PCR,PTS,DTS 接続完了 100%", f.DataGridView1(2, 0).Value)
+        Assert.Contains("TSパケットがありません", CStr(f.DataGridView1(2, 1).Value))
+        Assert.Equal(Color.Red, f.DataGridView1(2, 1).Style.ForeColor)
+    End Sub
+
+    <Fact>
+    Sub JoinWithAnEmptyListStartsNothing()
+        Dim f = Open()
+
+        f.Button5.PerformClick()
+
+        Assert.Empty(f.ListBox1.Items)
+        Assert.Empty(Listed(f))
+        Assert.Equal("結合", f.Button5.Text)
+    End Sub
+
+    <Fact>
+    Sub ForceEndStopsTheJoinerAndMarksTheRow()
+        Dim pipe = Path.Combine(dir, "pipe.ts")
+        Process.Start("mkfifo", """" & pipe & """").WaitForExit()
+        Dim writer As FileStream = Nothing
+        Call New Threading.Thread(Sub() writer = New FileStream(pipe, FileMode.Open, FileAccess.Write)) With {.IsBackground = True}.Start()
+        Dim f = Open(pipe, Ts("b.ts"))
+        Dim ticks = 0
+        Dim t As New Timer With {.Interval = 1000}
+        AddHandler t.Tick,
+            Sub()
+                ticks += 1
+                If ticks = 1 Then f.Button6.PerformClick()
+                ' A join that was not ended gets its input closed, so the test fails instead of hanging.
+                If ticks = 10 Then writer?.Dispose()
+            End Sub
+        t.Start()
+
+        f.Button5.PerformClick()
+
+        t.Dispose()
+        writer?.Dispose()
+        Assert.Equal("強制終了", f.DataGridView1(4, 0).Value)
+        Assert.Equal(Color.Red, f.DataGridView1(4, 0).Style.ForeColor)
+        Assert.True(ticks < 10)
+    End Sub
+
+    <Fact>
+    Sub FolderSettingsSaveTheFoldersAndANewInputFolderClearsTheList()
+        Dim input = Directory.CreateDirectory(Path.Combine(dir, "in")).FullName
+        Dim output = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim f = Open(Ts("a.ts"))
+        Module1.srcPath = dir
+        Dim shown = "", picked = ""
+
+        WithDialogs(AddressOf f.入出力設定ToolStripMenuItem.PerformClick,
+                    Sub(d)
+                        shown = CType(d, Form2).TextBox1.Text
+                        CType(d, Form2).Button1.PerformClick()
+                    End Sub,
+                    Sub(d) ClickButton(d, "OK"),
+                    Sub(d)
+                        picked = CType(d, Form2).TextBox2.Text
+                        CType(d, Form2).TextBox1.Text = input
+                        CType(d, Form2).TextBox2.Text = output
+                        CType(d, Form2).Button3.PerformClick()
+                    End Sub)
+
+        Assert.Equal({dir, dir}, {shown, picked})
+        Assert.Equal({input, output}, {Module1.srcPath, Module1.dstPath})
+        Using fs = File.OpenRead(config)
+            Dim saved = CType(New BinaryFormatter().Deserialize(fs), Settings)
+            Assert.Equal({input, output}, {saved.srcPath, saved.dstPath})
+        End Using
+        Assert.Empty(Listed(f))
+    End Sub
+
+    <Fact>
+    Sub FolderSettingsRefuseAFolderWhoseParentIsMissingAndCancelChangesNothing()
+        Dim f = Open(Ts("a.ts"))
+        Dim message = ""
+
+        WithDialogs(AddressOf f.入出力設定ToolStripMenuItem.PerformClick,
+                    Sub(d)
+                        CType(d, Form2).TextBox1.Text = Path.Combine(dir, "gone", "in")
+                        CType(d, Form2).Button3.PerformClick()
+                    End Sub,
+                    Sub(d)
+                        message = MessageText(d)
+                        ClickButton(d, "OK")
+                    End Sub,
+                    Sub(d) CType(d, Form2).Button4.PerformClick())
+
+        Assert.Equal("入力TSファイルが格納されているフォルダを入力してください。", message)
+        Assert.Equal("", Module1.srcPath)
+        Assert.False(File.Exists(config))
+        Assert.Equal({"a.ts"}, Listed(f))
     End Sub
 End Class

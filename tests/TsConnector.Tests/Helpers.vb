@@ -83,6 +83,11 @@ Public MustInherit Class FormTestBase
         Return Nothing
     End Function
 
+    ''' <summary>The text of a MsgBox, which Mono's message box paints instead of a label.</summary>
+    Protected Shared Function MessageText(box As Form) As String
+        Return CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
+    End Function
+
     ''' <summary>
     ''' Runs act; each modal dialog that comes to the top meanwhile gets the next step, in order.
     ''' A dialog beyond the steps is closed and counted, so that a test fails instead of hanging.
