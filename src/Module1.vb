@@ -25,15 +25,15 @@ Public Class CustomComparer
         ' 数値切り出し用
         Dim buf1 As New System.Text.StringBuilder()
         Dim buf2 As New System.Text.StringBuilder()
-        Dim intNum As Integer = 0
+        Dim intNum As Long = 0
         For i As Integer = 0 To row1.Cells.Count - 1
             ' Every cell needs a non-Nothing Value, and row2 at least as many cells as row1. A
-            ' digit run above Integer.MaxValue throws OverflowException. A run whose value is
+            ' digit run above Long.MaxValue throws OverflowException. A run whose value is
             ' zero, such as "00", adds nothing to the key.
             For j As Integer = 0 To row1.Cells(i).Value.ToString().Length - 1
                 If Not IsNumeric(row1.Cells(i).Value.ToString().Substring(j, 1)) Then
                     If intNum <> 0 Then
-                        buf1.Append(("0000000000" & intNum).Substring(CStr(intNum).Length))
+                        buf1.Append(("0000000000000000000" & intNum).Substring(CStr(intNum).Length))
                         intNum = 0
                     End If
                     buf1.Append(row1.Cells(i).Value.ToString().Substring(j, 1))
@@ -44,13 +44,13 @@ Public Class CustomComparer
             ' A run at the end of the text is flushed here and intNum reset, so it does not carry
             ' into row2's key.
             If intNum <> 0 Then
-                buf1.Append(("0000000000" & intNum).Substring(CStr(intNum).Length))
+                buf1.Append(("0000000000000000000" & intNum).Substring(CStr(intNum).Length))
                 intNum = 0
             End If
             For k As Integer = 0 To row2.Cells(i).Value.ToString().Length - 1
                 If Not IsNumeric(row2.Cells(i).Value.ToString().Substring(k, 1)) Then
                     If intNum <> 0 Then
-                        buf2.Append(("0000000000" & intNum).Substring(CStr(intNum).Length))
+                        buf2.Append(("0000000000000000000" & intNum).Substring(CStr(intNum).Length))
                         intNum = 0
                     End If
                     buf2.Append(row2.Cells(i).Value.ToString().Substring(k, 1))
@@ -59,7 +59,7 @@ Public Class CustomComparer
                 End If
             Next
             If intNum <> 0 Then
-                buf2.Append(("0000000000" & intNum).Substring(CStr(intNum).Length))
+                buf2.Append(("0000000000000000000" & intNum).Substring(CStr(intNum).Length))
                 intNum = 0
             End If
             rtn = objComparer.Compare(buf1.ToString(), buf2.ToString())

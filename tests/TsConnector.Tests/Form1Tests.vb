@@ -182,11 +182,14 @@ Public Class Form1Tests
         g.Rows.Add("ep2", "x")
         g.Rows.Add("ep10", "a")
         g.Rows.Add("ep10", "b")
+        g.Rows.Add("20261215210000.ts", "x")
+        g.Rows.Add("20261215203000.ts", "x")
         Dim ascending As New CustomComparer(SortOrder.Ascending)
 
         Assert.True(ascending.Compare(g.Rows(0), g.Rows(1)) < 0)
         Assert.True(ascending.Compare(g.Rows(1), g.Rows(2)) < 0)
         Assert.Equal(0, ascending.Compare(g.Rows(2), g.Rows(2)))
+        Assert.True(ascending.Compare(g.Rows(3), g.Rows(4)) > 0)
         Assert.True(New CustomComparer(SortOrder.Descending).Compare(g.Rows(0), g.Rows(1)) > 0)
     End Sub
 
