@@ -285,6 +285,8 @@ Public Class Form1
             Me.Invoke(WriteListBox1Instance, 13)
             Me.Invoke(WriteListBox1Instance, 10)
 
+            ' Set before either watcher starts, so the stderr watcher cannot see 0 first.
+            stdIn = 1
             Dim standardOutputWatcher As New System.Threading.Thread(AddressOf standardOutputWatcherThread)
             standardOutputWatcher.Start(myProcess.StandardOutput)
 
@@ -381,6 +383,10 @@ Public Class Form1
         'CloseHandleはエラーになるので、CloseHandleの戻り値は無視する
         hProcess = CloseHandle(hSnapshot)
 
+        ' No joiner is running, so there is nothing to end or mark.
+        If pid = 0 Then
+            Exit Sub
+        End If
         ProcessTerminate(pid)
         System.Threading.Thread.Sleep(1000)
         ' dgvRowIndex is the row last named by a 処理開始 line, so the mark goes into its end-time
@@ -456,7 +462,7 @@ Public Class Form1
             rowIndexOfItemUnderMouseToDrop =
                                 DataGridView1.HitTest(p.X, p.Y).RowIndex
 
-            If e.Effect = DragDropEffects.Move Then
+            If e.Effect = DragDropEffects.Move AndAlso rowIndexOfItemUnderMouseToDrop <> -1 Then
                 Dim row As DataGridViewRow =
                          e.Data.GetData(GetType(DataGridViewRow))
                 ' The dragged row is removed before it is inserted, because one row object cannot
@@ -610,14 +616,13 @@ Public Class Form1
             End With
 
             If Not (String.IsNullOrEmpty(srcPath)) Then
-                ' Only the parent of the stored folder is checked. For C:\rec\ts, the check is
-                ' whether C:\rec exists.
-                If Not (System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(srcPath))) Then
+                ' A stored folder that no longer exists is dropped.
+                If Not (System.IO.Directory.Exists(srcPath)) Then
                     srcPath = ""
                 End If
             End If
             If Not (String.IsNullOrEmpty(dstPath)) Then
-                If Not (System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(dstPath))) Then
+                If Not (System.IO.Directory.Exists(dstPath)) Then
                     dstPath = ""
                 End If
             End If
@@ -724,6 +729,8 @@ Public Class Form1
 
         Dim outputpath As String
         If System.IO.Path.GetExtension(fileI).ToLower() = ".ts" Then
+            ' A relative name, as a command line gives, is listed with its folder.
+            fileI = System.IO.Path.GetFullPath(fileI)
             DataGridView1.RowCount += 1
             DataGridView1(0, i).Value = fileI            ' ファイル名
             ItemWidth = g.MeasureString(fileI, Me.DataGridView1.Font, Integer.MaxValue, sf).Width
@@ -766,6 +773,9 @@ Public Class Form1
     ' Thread
     Private Sub standardErrorWatcherThread(ByVal parameter As Object)
         Dim sr As StreamReader = CType(parameter, StreamReader)
+        ' stderr is read while the joiner runs, so a full stderr pipe cannot block it.
+        Dim errText As String = sr.ReadToEnd()
+        sr.Close()
 
         ' Waits until the stdout watcher sets stdIn back to 0. Both handlers share Push and
         ' List1Index, so stderr text must not be interleaved with stdout text.
@@ -773,11 +783,9 @@ Public Class Form1
             System.Threading.Thread.Sleep(10)
         Loop Until stdIn = 0
 
-        Do
-            Me.Invoke(WriteListBox1ErrorInstance, sr.Read())
-
-        Loop Until sr.EndOfStream
-        sr.Close()
+        For Each c As Char In errText
+            Me.Invoke(WriteListBox1ErrorInstance, AscW(c))
+        Next
     End Sub
 
     ''' <summary>
@@ -863,6 +871,8 @@ Public Class Form1
                 ' same line.
                 sTmp.Append(ChrW(Value))
         End Select
+        g.Dispose()
+        sf.Dispose()
     End Sub
 
     Private Sub WriteListBox1String(ByVal Value As String)
@@ -947,6 +957,8 @@ Public Class Form1
                 End If
                 sTmpE.Append(ChrW(Value))
         End Select
+        g.Dispose()
+        sf.Dispose()
     End Sub
 
     ''' <summary>

@@ -27,17 +27,16 @@ Public Class Form2
     End Sub
 
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
-        ' An empty box skips the check and is saved empty; otherwise the folder part from
-        ' GetDirectoryName must exist.
+        ' An empty box skips the check and is saved empty; otherwise the folder must exist.
         If Not String.IsNullOrEmpty(TextBox1.Text) Then
-            If Not IO.Directory.Exists((IO.Path.GetDirectoryName(TextBox1.Text))) Then
+            If Not IO.Directory.Exists(TextBox1.Text) Then
                 MsgBox("入力TSファイルが格納されているフォルダを入力してください。", MsgBoxStyle.Critical)
                 Exit Sub
             End If
         End If
 
         If Not String.IsNullOrEmpty(TextBox2.Text) Then
-            If Not IO.Directory.Exists((IO.Path.GetDirectoryName(TextBox2.Text))) Then
+            If Not IO.Directory.Exists(TextBox2.Text) Then
                 MsgBox("出力TSファイルを格納するフォルダを入力してください。", MsgBoxStyle.Critical)
                 Exit Sub
             End If

@@ -5,7 +5,7 @@
  */
 typedef struct { int LowPart, HighPart; } LUID;
 
-int OpenProcessToken(int ProcessHandle, int DesiredAccess, int TokenHandle)
+int OpenProcessToken(int ProcessHandle, int DesiredAccess, int *TokenHandle)
 {
     (void)ProcessHandle;
     (void)DesiredAccess;
@@ -22,7 +22,7 @@ int LookupPrivilegeValue(const char *lpSystemName, const char *lpName, LUID *lpL
 }
 
 int AdjustTokenPrivileges(int TokenHandle, int DisableAllPrivileges, void *NewState,
-                          int BufferLength, void *PreviousState, int ReturnLength)
+                          int BufferLength, void *PreviousState, int *ReturnLength)
 {
     (void)TokenHandle;
     (void)DisableAllPrivileges;

@@ -28,7 +28,11 @@ Public Class Form1Tests
 
         Raise(g, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, from.X + 5, from.Y + 5, 0))
         Raise(g, "OnDragDrop", New DragEventArgs(New DataObject(g.Rows(0)), 0, target.X, target.Y, DragDropEffects.Move, DragDropEffects.Move))
+        Assert.Equal({"b.ts", "c.ts", "a.ts"}, Listed(f))
 
+        Dim header = g.PointToScreen(New Point(from.X + 5, 5))
+        Raise(g, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, from.X + 5, from.Y + 5, 0))
+        Raise(g, "OnDragDrop", New DragEventArgs(New DataObject(g.Rows(0)), 0, header.X, header.Y, DragDropEffects.Move, DragDropEffects.Move))
         Assert.Equal({"b.ts", "c.ts", "a.ts"}, Listed(f))
     End Sub
 
@@ -132,7 +136,7 @@ Public Class Form1Tests
     Sub ClosingSavesTheFoldersAndTheNextStartReadsThem()
         Dim f = Open()
         Module1.srcPath = dir
-        Module1.dstPath = Path.Combine(dir, "gone", "out")
+        Module1.dstPath = Path.Combine(dir, "gone")
         f.Close()
         Module1.srcPath = ""
         Module1.dstPath = "x"
@@ -209,6 +213,28 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Sub RelativeFileNamesAsOnTheCommandLineAreListedAndJoined()
+        Ts("a.ts")
+        Ts("b.ts")
+        Dim f = Open()
+        Dim add = GetType(Form1).GetMethod("setFilesToDataGridView", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim cwd = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            f.DataGridView1.Rows.Clear()
+            add.Invoke(f, {0, "a.ts"})
+            add.Invoke(f, {1, "b.ts"})
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+
+        f.Button5.PerformClick()
+
+        Assert.Equal(Path.Combine(dir, "a.ts"), f.DataGridView1(0, 0).Value)
+        Assert.Equal(4 * 188, New FileInfo(Path.Combine(dir, "a.000.ts")).Length)
+    End Sub
+
+    <Fact>
     Sub JoinWritesIntoTheOutputFolderWhenOneIsSet()
         Dim f = Open(Ts("a.ts"), Ts("b.ts"))
         Module1.dstPath = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
@@ -228,6 +254,28 @@ Public Class Form1Tests
         Assert.Equal("PCR,PTS,DTS 接続完了 100%", f.DataGridView1(2, 0).Value)
         Assert.Contains("TSパケットがありません", CStr(f.DataGridView1(2, 1).Value))
         Assert.Equal(Color.Red, f.DataGridView1(2, 1).Style.ForeColor)
+    End Sub
+
+    <Fact>
+    Sub JoinerErrorLongerThanThePipeBufferIsReadWhileTheJoinerRuns()
+        Dim f = Open(Ts("a.ts"))
+        ' The joiner names the input it cannot open, so its stderr outgrows the 64 KiB pipe buffer.
+        f.DataGridView1(0, 1).Value = Path.Combine(dir, New String("録"c, 22000) & ".ts")
+        Dim ticks = 0
+        Dim t As New Timer With {.Interval = 1000}
+        AddHandler t.Tick,
+            Sub()
+                ticks += 1
+                ' A join that hangs is ended, so the test fails instead of hanging.
+                If ticks = 60 Then f.Button6.PerformClick()
+            End Sub
+        t.Start()
+
+        f.Button5.PerformClick()
+
+        t.Dispose()
+        Assert.True(ticks < 60)
+        Assert.StartsWith("入力ファイルを開けません", CStr(f.DataGridView1(2, 1).Value))
     End Sub
 
     <Fact>
@@ -271,7 +319,7 @@ Public Class Form1Tests
     <Fact>
     Sub FolderSettingsSaveTheFoldersAndANewInputFolderClearsTheList()
         Dim input = Directory.CreateDirectory(Path.Combine(dir, "in")).FullName
-        Dim output = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim output = Path.GetPathRoot(dir)
         Dim f = Open(Ts("a.ts"))
         Module1.srcPath = dir
         Dim shown = "", picked = ""
@@ -299,13 +347,13 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Sub FolderSettingsRefuseAFolderWhoseParentIsMissingAndCancelChangesNothing()
+    Sub FolderSettingsRefuseAMissingFolderAndCancelChangesNothing()
         Dim f = Open(Ts("a.ts"))
         Dim message = ""
 
         WithDialogs(AddressOf f.入出力設定ToolStripMenuItem.PerformClick,
                     Sub(d)
-                        CType(d, Form2).TextBox1.Text = Path.Combine(dir, "gone", "in")
+                        CType(d, Form2).TextBox1.Text = Path.Combine(dir, "gone")
                         CType(d, Form2).Button3.PerformClick()
                     End Sub,
                     Sub(d)
