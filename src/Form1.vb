@@ -68,7 +68,8 @@ Public Class Form1
     Dim ListColor As List(Of Integer) = New List(Of Integer)
 
     ''' <summary>
-    ''' 1 while the stdout watcher is reading. The stderr watcher waits for 0.
+    ''' 1 from the start of a join until the stdout watcher has read to the end. The stderr
+    ''' watcher waits for 0.
     ''' </summary>
     Private stdIn As Integer = 0
     ''' <summary>
