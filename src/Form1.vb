@@ -30,12 +30,12 @@ Public Class Form1
     ''' <summary>
     ''' Same widths as the designer columns. Button3 restores them.
     ''' </summary>
-    Const DataGriedViewColum0Width = 350
-    Const DataGriedViewColum1Width = 110
-    Const DataGriedViewColum2Width = 150
-    Const DataGriedViewColum3Width = 82
-    Const DataGriedViewColum4Width = 82
-    Const DataGriedViewScrollBWidth = 20
+    Const DataGridViewColumn0Width = 350
+    Const DataGridViewColumn1Width = 110
+    Const DataGridViewColumn2Width = 150
+    Const DataGridViewColumn3Width = 82
+    Const DataGridViewColumn4Width = 82
+    Const DataGridViewScrollBarWidth = 20
     ''' <summary>
     ''' Order passed to CustomComparer, either 1 or 2. 0 until the first sort.
     ''' </summary>
@@ -148,11 +148,11 @@ Public Class Form1
 
         DataGridView1.RowCount = 40
 
-        DataGridView1.Columns(0).Width = DataGriedViewColum0Width
-        DataGridView1.Columns(1).Width = DataGriedViewColum1Width
-        DataGridView1.Columns(2).Width = DataGriedViewColum2Width
-        DataGridView1.Columns(3).Width = DataGriedViewColum3Width
-        DataGridView1.Columns(4).Width = DataGriedViewColum4Width
+        DataGridView1.Columns(0).Width = DataGridViewColumn0Width
+        DataGridView1.Columns(1).Width = DataGridViewColumn1Width
+        DataGridView1.Columns(2).Width = DataGridViewColumn2Width
+        DataGridView1.Columns(3).Width = DataGridViewColumn3Width
+        DataGridView1.Columns(4).Width = DataGridViewColumn4Width
 
         DataGridView1.ClearSelection()
 
@@ -179,7 +179,7 @@ Public Class Form1
         g = Graphics.FromHwnd(DataGridView1.Handle)
         Dim sf As New StringFormat
 
-        Dim Width0 As Integer = DataGriedViewColum0Width
+        Dim Width0 As Integer = DataGridViewColumn0Width
         ' Recomputes the width of column 0 from the longest remaining name and counts the filled
         ' rows.
         For c As Integer = 0 To dgvTmp.RowCount - 1
@@ -302,7 +302,7 @@ Public Class Form1
                 System.Threading.Thread.Sleep(1)
                 System.Windows.Forms.Application.DoEvents()
             Loop
-            System.Threading.Thread.Sleep(DataGriedViewScrollBWidth)
+            System.Threading.Thread.Sleep(20)
 
         Catch ex As Exception
             WriteListBox1ErrorString(vbCrLf + ex.Message + vbCrLf)
@@ -673,9 +673,9 @@ Public Class Form1
 
             ' 444 is 110 + 150 + 82 + 82 + 20: the other four columns plus the scroll bar. Column
             ' 0 takes the rest only when that exceeds 350.
-            If DataGriedViewColum0Width < (DataGridView1.Width - 444) Then
+            If DataGridViewColumn0Width < (DataGridView1.Width - 444) Then
                 DataGridView1.Columns(0).Width = DataGridView1.Width _
-                                            - DataGriedViewColum1Width - DataGriedViewColum2Width - DataGriedViewColum3Width - DataGriedViewColum4Width - DataGriedViewScrollBWidth
+                                            - DataGridViewColumn1Width - DataGridViewColumn2Width - DataGridViewColumn3Width - DataGridViewColumn4Width - DataGridViewScrollBarWidth
             End If
             Button1.Left = Button1.Left + w
             Button2.Left = Button2.Left + w
