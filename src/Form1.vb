@@ -276,7 +276,6 @@ Public Class Form1
         Button5.ForeColor = Color.DarkRed
         Button5.Image = My.Resources.ajax_loader_2
         Try
-            Dim TsConnectorexe As String = Application.ExecutablePath
             myProcessStartInfo.Arguments = dstfile + " """ + outputname + """"
             myProcess = Process.Start(myProcessStartInfo)
 
@@ -337,9 +336,7 @@ Public Class Form1
         Dim pid As Integer
 
         Dim hSnapshot As Long                        'ハンドル保持用
-        Dim hProcess As Long                         ' プロセスエントリ
         Dim oProcess As PROCESSENTRY32
-        Dim strHex As String
         oProcess = New PROCESSENTRY32
         '-----------------------
         'スナップショットの取得
@@ -369,11 +366,10 @@ Public Class Form1
             '------------------------------------------------------
             'プロセスがシステムを使用している旨のストリングの取得
             '------------------------------------------------------
-            strHex = Hex(oProcess.th32ProcessID)
-            strName = oProcess.szExeFile.ToString()
+            strName = oProcess.szExeFile
 
             If strName.IndexOf("TsConnector.exe", StringComparison.OrdinalIgnoreCase) > -1 Then
-                pid = CType(oProcess.th32ProcessID, Integer)
+                pid = oProcess.th32ProcessID
             End If
 
         Loop While Process32Next(hSnapshot, oProcess)
@@ -382,7 +378,7 @@ Public Class Form1
         '後処理
         '------------------
         'CloseHandleはエラーになるので、CloseHandleの戻り値は無視する
-        hProcess = CloseHandle(hSnapshot)
+        CloseHandle(hSnapshot)
 
         ' No joiner is running, so there is nothing to end or mark.
         If pid = 0 Then
@@ -402,7 +398,7 @@ Public Class Form1
         If (e.Button And Windows.Forms.MouseButtons.Left) = Windows.Forms.MouseButtons.Left Then
             '--- この局所変数は、MouseDown時の座標から、マウスが移動した場合を判定 ---
             If dragBoxFromMouseDown <> Rectangle.Empty And Not dragBoxFromMouseDown.Contains(e.X, e.Y) Then
-                Dim dropEffect As DragDropEffects = DataGridView1.DoDragDrop(DataGridView1.Rows(rowIndexFromMouseDown), DragDropEffects.Move)
+                DataGridView1.DoDragDrop(DataGridView1.Rows(rowIndexFromMouseDown), DragDropEffects.Move)
             End If
         End If
     End Sub
@@ -538,7 +534,7 @@ Public Class Form1
         If (e.Button And Windows.Forms.MouseButtons.Left) = Windows.Forms.MouseButtons.Left Then
             '--- この局所変数は、MouseDown時の座標から、マウスが移動した場合を判定 ---
             If dragBoxFromMouseDown <> Rectangle.Empty And Not dragBoxFromMouseDown.Contains(e.X, e.Y) Then
-                Dim dropEffect As DragDropEffects = DataGridView1.DoDragDrop(DataGridView1.Rows(rowIndexFromMouseDown), DragDropEffects.Move)
+                DataGridView1.DoDragDrop(DataGridView1.Rows(rowIndexFromMouseDown), DragDropEffects.Move)
             End If
         End If
     End Sub
@@ -705,7 +701,7 @@ Public Class Form1
         Dim f As Form2 = New Form2
         Dim p As String = srcPath
 
-        f.ShowDialog((Me))
+        f.ShowDialog(Me)
         f.Dispose()
 
         ' A new source folder clears the list.
@@ -854,7 +850,7 @@ Public Class Form1
                         Button5.Text = sTmp.ToString.Substring(20).Trim()
                         strDGV = "PAT,PMT,GOP,PCR 検索中"
                     ElseIf -1 < sTmp.ToString.IndexOf("接続中") Then
-                        Button5.Text = sTmp.ToString.Substring(21 - 5).Trim()
+                        Button5.Text = sTmp.ToString.Substring(16).Trim()
                         strDGV = "PCR,PTS,DTS 接続中"
                     End If
                     If Not (strDGV.Equals(strDGVSV)) Then
