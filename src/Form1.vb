@@ -37,9 +37,9 @@ Public Class Form1
     Const DataGridViewColumn4Width = 82
     Const DataGridViewScrollBarWidth = 20
     ''' <summary>
-    ''' Order passed to CustomComparer, either 1 or 2. 0 until the first sort.
+    ''' Order passed to CustomComparer, Ascending or Descending. None until the first sort.
     ''' </summary>
-    Dim _sorder As Integer = 0
+    Dim _sorder As SortOrder = SortOrder.None
 
     Dim bIsExecute As Boolean                               ' 実行中
     Dim dgvRowIndex As Integer = 0                          ' 行番号
@@ -196,8 +196,8 @@ Public Class Form1
         dgvTmp.RowCount = itemCount + 1
         dgvTmp.Columns(0).Width = Width0
 
-        ' Removing a row always ends with order 1.
-        _sorder = 1
+        ' Removing a row always ends in ascending order.
+        _sorder = SortOrder.Ascending
         DataGridView1.Sort(New CustomComparer(_sorder))
 
         If dgvTmp.RowCount < 40 Then
@@ -426,11 +426,11 @@ Public Class Form1
         Next
         DataGridView1.RowCount = gCount
 
-        ' The order alternates between 1 and 2 on each header click.
-        If _sorder = 1 Then
-            _sorder = 2
+        ' The order alternates between ascending and descending on each header click.
+        If _sorder = SortOrder.Ascending Then
+            _sorder = SortOrder.Descending
         Else
-            _sorder = 1
+            _sorder = SortOrder.Ascending
         End If
         DataGridView1.Sort(New CustomComparer(_sorder))
 
