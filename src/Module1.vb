@@ -4,8 +4,8 @@ Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' Orders DataGridView rows cell by cell, padding digit runs to ten places so numbers sort by
-''' value: "ep2" and "ep10" become "ep0000000002" and "ep0000000010".
+''' Orders DataGridView rows cell by cell, padding digit runs to nineteen places so numbers sort
+''' by value: "ep2" and "ep10" become "ep" followed by 0000000000000000002 and 0000000000000000010.
 ''' </summary>
 Public Class CustomComparer
     Implements IComparer
